@@ -14,8 +14,8 @@ namespace PF3_Updater
         public const string tempExe = @"\PF3-Updater.exe";
         public const int WebCommsTimeout = 1000;                // 1 Second timeout for HttpClient operations
 
-        private const string Log_file = @"Logs\PF3-Updater.log"; // File for current log
-        private const string Oldlog_file = @"Logs\PF3-Updater-old.log"; // File for previous log
+        private const string Log_file = @"Logs/PF3-Updater.log"; // File for current log
+        private const string Oldlog_file = @"Logs/PF3-Updater-old.log"; // File for previous log
 
         public static FileStream logStream;                     // Controls logging output
         public static StreamWriter logWriter;                   // Stream writer class for log file
@@ -52,7 +52,7 @@ namespace PF3_Updater
                 if (string.Equals(s[1], "PF3U") || string.Equals(s[1], "PF3R"))
                 {
                     Reentry = true;
-                    StandaloneR = (string.Equals(s[3], "Standalone"));   // Determine re-entry standalone mode
+                    StandaloneR = (s.Length > 3 && string.Equals(s[3], "Standalone"));   // Determine re-entry standalone mode
                 }
 
                 if (string.Equals(s[1], "PF3") || string.Equals(s[1], "PF3M"))
@@ -60,9 +60,9 @@ namespace PF3_Updater
                     PF3Request = true;
                     ManualCheck = (string.Equals(s[1], "PF3M"));
 
-                    if (s.Length > 3)
+                    if (s.Length > 4)
                     {
-                        BetaVersion = (s[3].ToUpper() == "BETA");
+                        BetaVersion = (s[4].ToUpper() == "BETA");
                         if (BetaVersion) beta = " Beta";
                     }
 
@@ -268,21 +268,22 @@ namespace PF3_Updater
                     // Entering again after update to PF3-Updater
                     if (Reentry && string.Equals(s[1], "PF3U"))
                     {
-                        Process mainproc = new Process();
+                        int mainpid;
                         if (argsok)
                         {
                             pf3Ver = s[2];
                             ManualCheck = string.Equals(s[3], "Manual");
                             NewPF3 = string.Equals(s[4], "True");
-                            mainproc = Process.GetProcessById(int.Parse(s[5]));
+                            mainpid = int.Parse(s[5]);
                         }
                         else
                         {
                             ManualCheck = string.Equals(s[4], "Manual");
                             NewPF3 = string.Equals(s[3], "True");
-                            mainproc = Process.GetProcessById(int.Parse(s[2]));
+                            mainpid = int.Parse(s[2]);
                         }
-                        mainproc.WaitForExit();
+                        try { Process.GetProcessById(mainpid).WaitForExit(); }
+                        catch (ArgumentException) { }       // Calling updater has already ended
 
                         // Handle updating of PF3-Updater, swap in new exe
                         string exe1 = Path.GetFullPath("PF3-Updater.exe");
