@@ -94,20 +94,36 @@ namespace PF3_Updater.Tests
             return output.Result;
         }
 
-        private static bool Xdotool(params string[] args)
+        private static string Xdotool(params string[] args)
         {
             var p = Process.Start(new ProcessStartInfo("xdotool", string.Join(" ", args.Select(a => "\"" + a + "\"")))
             { UseShellExecute = false, RedirectStandardOutput = true });
-            bool done = p.WaitForExit(30000);
-            if (!done) p.Kill();
-            return done && p.ExitCode == 0;
+            Task<string> printed = p.StandardOutput.ReadToEndAsync();
+            if (!p.WaitForExit(30000)) p.Kill();
+            p.WaitForExit();
+            return p.ExitCode == 0 ? printed.Result.Split('\n')[0] : "";
+        }
+
+        // Finds a shown window by its name, trying for 30 s: xdotool also stops at an X error,
+        // as when another window closes while it searches. Returns its id, or "".
+        private static string Find(string name)
+        {
+            string id = "";
+            for (int i = 0; i < 150 && id == ""; i++)
+            {
+                id = Xdotool("search", "--onlyvisible", "--name", name);
+                if (id == "") Thread.Sleep(200);
+            }
+            return id;
         }
 
         // Waits for a window that shows the text, then presses the key in the form titled so
         private static void Answer(string title, string text, string key)
         {
-            Assert.True(Xdotool("search", "--sync", "--onlyvisible", "--name", text), "no window shows " + text);
-            Assert.True(Xdotool("search", "--sync", "--onlyvisible", "--name", title, "windowfocus", "--sync", "key", key), "no window " + title);
+            Assert.True(Find(text) != "", "no window shows " + text);
+            string form = Find(title);
+            Assert.True(form != "", "no window " + title);
+            Xdotool("windowfocus", "--sync", form, "key", key);     // its window may be gone when the key is up
         }
 
         private string Log()
@@ -207,8 +223,8 @@ namespace PF3_Updater.Tests
             Run("PF3M", "1.0.0");
             Answer(Form2Title, "&Version history", "alt+v");
             for (int i = 0; i < 300 && !Log().Contains("PF3 version history displayed"); i++) Thread.Sleep(100);
-            Assert.True(Xdotool("search", "--sync", "--onlyvisible", "--name", "PF3 available: 1.1.0"));
-            Assert.False(Xdotool("search", "--onlyvisible", "--name", "&Version history"));
+            Assert.NotEqual("", Find("PF3 available: 1.1.0"));
+            Assert.Equal("", Xdotool("search", "--onlyvisible", "--name", "&Version history"));
             Answer(Form2Title, "PF3 available: 1.1.0", "Escape");
             Assert.Contains("cmd: start temp-pf3uVersion_History.pdf", Finish());
             Assert.Equal("%PDF-1.4 history", File.ReadAllText(Pf3File(Path.Combine("temp-pf3u", "Version_History.pdf"))));
