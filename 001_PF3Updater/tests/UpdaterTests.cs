@@ -28,7 +28,6 @@ namespace PF3_Updater.Tests
         private readonly string updates;        // files the update server serves
         private readonly string stubs;
         private readonly string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "PF3-Updater.exe");
-        private readonly Process server;
         private readonly int port;
         private Task<string> output;            // what the updater and the copies it starts print
 
@@ -48,7 +47,7 @@ namespace PF3_Updater.Tests
             listener.Start();
             port = ((IPEndPoint)listener.LocalEndpoint).Port;
             listener.Stop();
-            server = Process.Start(new ProcessStartInfo("python3",
+            Process.Start(new ProcessStartInfo("python3",
                 string.Format("\"{0}\" \"{1}\" {2}", Path.Combine(stubs, "update_server.py"), Path.GetDirectoryName(updates), port))
             { UseShellExecute = false });
             for (int i = 0; i < 100; i++)
