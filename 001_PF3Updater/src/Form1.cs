@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.IO.Compression;
 using System.Net.Http;
+using System.Threading.Tasks;
 using System.Windows.Forms;
 
 namespace PF3_Updater
@@ -22,11 +23,12 @@ namespace PF3_Updater
             ShowStep("Downloading PF3 release");
             Directory.CreateDirectory(tmpdir);
             HttpClient httpClient = new HttpClient();
-            var task = httpClient.GetAsync(new Uri("http://updates.example/pf3_updates/PF3.zip"));
+            var task = httpClient.GetAsync(new Uri("http://updates.example/pf3_updates/PF3.zip"))
+                .ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
             task.Wait(Program.WebCommsTimeout);             // wait for the response
 
             // Check result is OK
-            if (task.Result.IsSuccessStatusCode)
+            if (task.Result != null && task.Result.IsSuccessStatusCode)
             {
                 using (FileStream fs = File.Create(zipname)) task.Result.Content.CopyToAsync(fs).Wait();
                 ShowStep("Installing PF3 release");
@@ -43,7 +45,7 @@ namespace PF3_Updater
                 }
                 ShowStep("PF3 release installed");
             }
-            else ShowStep(string.Format("PF3 release download failed: {0}", (int)task.Result.StatusCode));
+            else ShowStep("PF3 release download failed" + (task.Result == null ? "" : ": " + (int)task.Result.StatusCode));
             Program.LogWrite("Exiting PF3 update routine");
         }
 

@@ -95,11 +95,11 @@ namespace PF3_Updater
                 // Connect to Web service to get version data
                 string strUrl = "http://updates.example/pf3_updates/pf3_updater.txt";
                 var address = new Uri(strUrl);
-                var task = httpClient.GetAsync(address);
+                var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
                 task.Wait(WebCommsTimeout);             // wait for the response
 
                 // Check result is OK
-                if (task.Result.IsSuccessStatusCode)
+                if (task.Result != null && task.Result.IsSuccessStatusCode)
                 {
                     remVer = task.Result.Content.ReadAsStringAsync().Result;
                     if (!Standalone) LogWrite(string.Format("PF3-Updater version check: Current is {0}, latest available for download is {1}", detVer, remVer));
@@ -119,6 +119,7 @@ namespace PF3_Updater
 
                     if (!Standalone) LogWrite(messageString);
                 }
+                else messageString = "PF3-Updater version check failed";
 
             }
 
@@ -136,11 +137,11 @@ namespace PF3_Updater
                     detVer = s[2];        // Use the version that has been detected by PF3
                     string strUrl = "http://updates.example/pf3_updates/pf3_latest.txt";
                     var address = new Uri(strUrl);
-                    var task = httpClient.GetAsync(address);
+                    var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
                     task.Wait(WebCommsTimeout);             // wait for the response
 
                     // Check result is OK
-                    if (task.Result.IsSuccessStatusCode)
+                    if (task.Result != null && task.Result.IsSuccessStatusCode)
                     {
                         remVer = task.Result.Content.ReadAsStringAsync().Result;
                         LogWrite(string.Format("PF3 version check: Running {0}{1}, latest full release is {2}", detVer, beta, remVer));
@@ -153,6 +154,14 @@ namespace PF3_Updater
                             LogWrite(string.Format("New full release of PF3 available: {0}", remVer));
                         }
                         pf3Ver = remVer;
+                    }
+                    else if (!updpf3)
+                    {
+                        messageString = "PF3 version check failed";
+                        LogWrite(messageString);
+                        if (ManualCheck) Application.Run(new Form4());
+                        LogClose();
+                        return;
                     }
                 }
 
@@ -185,11 +194,11 @@ namespace PF3_Updater
                         string recv = newexe;
                         strUrl = "http://updates.example/pf3_updates/PF3-Updater.exe";
                         var address = new Uri(strUrl);
-                        var task = httpClient.GetAsync(address);
+                        var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
                         task.Wait(WebCommsTimeout);             // wait for the response
 
                         // Check result is OK
-                        if (task.Result.IsSuccessStatusCode)
+                        if (task.Result != null && task.Result.IsSuccessStatusCode)
                         {
                             var resultStream = task.Result.Content.ReadAsStreamAsync().Result;
                             var fileStream = File.Create(recv);
@@ -197,6 +206,14 @@ namespace PF3_Updater
                             resultStream.CopyTo(fileStream);
                             fileStream.Close();
                             if (!Standalone) LogWrite("New version of PF3-Updater downloaded");
+                        }
+                        else
+                        {
+                            messageString = "PF3-Updater: Unable to download new PF3-Updater";
+                            LogWrite(messageString);
+                            Application.Run(new Form4());
+                            LogClose();
+                            return;
                         }
                         strUrl = "PF3U ";
                     }
@@ -236,11 +253,11 @@ namespace PF3_Updater
                     {
                         string strUrl = "http://updates.example/pf3_updates/pf3_beta.txt";
                         var address = new Uri(strUrl);
-                        var task = httpClient.GetAsync(address);
+                        var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
                         task.Wait(WebCommsTimeout);             // wait for the response
 
                         // Check result is OK
-                        if (task.Result.IsSuccessStatusCode)
+                        if (task.Result != null && task.Result.IsSuccessStatusCode)
                         {
                             remVer = task.Result.Content.ReadAsStringAsync().Result;
                             LogWrite(string.Format("PF3 Beta version check requested: Current is {0}, latest available is {1}", detVer, remVer));
@@ -376,20 +393,22 @@ namespace PF3_Updater
                         {
                             MessageBox.Show(e1.Message);
                             Application.Exit();
+                            LogClose();
+                            return;
                         }
                         url = "http://updates.example/pf3_updates/Version_History.pdf";
                         fullname = Path.GetFullPath(tempDir + @"\Version_History.pdf");
                         var address1 = new Uri(url);
-                        var task1 = httpClient.GetAsync(address1);
+                        var task1 = httpClient.GetAsync(address1).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);   // null if the request failed
                         task1.Wait(WebCommsTimeout);             // wait for the response
-                        if (task1.Result.IsSuccessStatusCode)
+                        if (task1.Result != null && task1.Result.IsSuccessStatusCode)
                         {
                             try
                             {
                                 using (FileStream fs = new FileStream(fullname, FileMode.Create))
                                 {
                                     Task t1 = task1.Result.Content.CopyToAsync(fs);
-                                    t1.Wait(WebCommsTimeout);
+                                    t1.Wait();
                                     fs.Close();
                                 }
 
@@ -431,6 +450,7 @@ namespace PF3_Updater
                 {
                     MessageBox.Show(e.Message);
                     Application.Exit();
+                    Environment.Exit(1);            // Main goes on otherwise, as no message loop runs
                 }
             }
 

@@ -149,6 +149,12 @@ namespace PF3_Updater.Tests
         public void U2_StandaloneSelfUpdate()
         {
             Serve("1.0.1", "1.1.0");
+            File.Delete(Path.Combine(updates, "PF3-Updater.exe"));
+            Run();
+            Answer(Form4Title, "Unable to download new PF3-Updater", "Return");
+            Finish();
+
+            Serve("1.0.1", "1.1.0");
             Run();
             Answer(Form4Title, "New PF3 Updater installed, exiting.", "Return");
             Finish();
@@ -179,6 +185,11 @@ namespace PF3_Updater.Tests
             Serve("1.0.0", "1.1.0");
             Run("PF3M", "1.1.0");
             Answer(Form4Title, "PF3 is current, no update available", "Return");
+            Finish();
+
+            Process.Start("pkill", "-f update_server.py.*" + root).WaitForExit();     // server unreachable
+            Run("PF3M", "1.1.0");
+            Answer(Form4Title, "PF3 version check failed", "Return");
             Finish();
         }
 

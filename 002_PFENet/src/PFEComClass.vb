@@ -145,6 +145,7 @@ Public Class PFEComClass
                 multi_mainBuffer.Write(bufferSize, buf, Microsoft.DirectX.DirectSound.LockFlag.EntireBuffer)
 
                 bufferSize += SoundBuffer(i).Caps.BufferBytes
+                SoundBuffer(i).Dispose()
             Next
 
 
@@ -235,6 +236,7 @@ Public Class PFEComClass
                 multi_mainBuffer2.Write(bufferSize, buf, Microsoft.DirectX.DirectSound.LockFlag.EntireBuffer)
 
                 bufferSize += SoundBuffer(i).Caps.BufferBytes
+                SoundBuffer(i).Dispose()
             Next
 
 

@@ -82,6 +82,8 @@ Namespace Microsoft.DirectX.DirectSound
     End Structure
 
     Public Class SecondaryBuffer
+        Implements IDisposable
+
         Private ReadOnly data As Byte()
         Private played As Stopwatch             ' Nothing while stopped
         Private looping As Boolean
@@ -158,6 +160,11 @@ Namespace Microsoft.DirectX.DirectSound
         End Sub
 
         Public Sub [Stop]()
+            played = Nothing
+        End Sub
+
+        ' Holds no native memory here: a disposed buffer is stopped
+        Public Sub Dispose() Implements IDisposable.Dispose
             played = Nothing
         End Sub
     End Class
