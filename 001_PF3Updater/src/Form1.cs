@@ -2,7 +2,6 @@ using System;
 using System.IO;
 using System.IO.Compression;
 using System.Net.Http;
-using System.Threading.Tasks;
 using System.Windows.Forms;
 
 namespace PF3_Updater
@@ -23,8 +22,7 @@ namespace PF3_Updater
             ShowStep("Downloading PF3 release");
             Directory.CreateDirectory(tmpdir);
             HttpClient httpClient = new HttpClient();
-            var task = httpClient.GetAsync(new Uri("http://updates.example/pf3_updates/PF3.zip"))
-                .ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
+            var task = Program.WebGet(httpClient, new Uri("http://updates.example/pf3_updates/PF3.zip"));
             task.Wait(Program.WebCommsTimeout);             // wait for the response
 
             // Check result is OK

@@ -95,7 +95,7 @@ namespace PF3_Updater
                 // Connect to Web service to get version data
                 string strUrl = "http://updates.example/pf3_updates/pf3_updater.txt";
                 var address = new Uri(strUrl);
-                var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
+                var task = WebGet(httpClient, address);
                 task.Wait(WebCommsTimeout);             // wait for the response
 
                 // Check result is OK
@@ -137,7 +137,7 @@ namespace PF3_Updater
                     detVer = s[2];        // Use the version that has been detected by PF3
                     string strUrl = "http://updates.example/pf3_updates/pf3_latest.txt";
                     var address = new Uri(strUrl);
-                    var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
+                    var task = WebGet(httpClient, address);
                     task.Wait(WebCommsTimeout);             // wait for the response
 
                     // Check result is OK
@@ -194,7 +194,7 @@ namespace PF3_Updater
                         string recv = newexe;
                         strUrl = "http://updates.example/pf3_updates/PF3-Updater.exe";
                         var address = new Uri(strUrl);
-                        var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
+                        var task = WebGet(httpClient, address);
                         task.Wait(WebCommsTimeout);             // wait for the response
 
                         // Check result is OK
@@ -253,7 +253,7 @@ namespace PF3_Updater
                     {
                         string strUrl = "http://updates.example/pf3_updates/pf3_beta.txt";
                         var address = new Uri(strUrl);
-                        var task = httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);     // null if the request failed
+                        var task = WebGet(httpClient, address);
                         task.Wait(WebCommsTimeout);             // wait for the response
 
                         // Check result is OK
@@ -399,7 +399,7 @@ namespace PF3_Updater
                         url = "http://updates.example/pf3_updates/Version_History.pdf";
                         fullname = Path.GetFullPath(tempDir + @"\Version_History.pdf");
                         var address1 = new Uri(url);
-                        var task1 = httpClient.GetAsync(address1).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);   // null if the request failed
+                        var task1 = WebGet(httpClient, address1);
                         task1.Wait(WebCommsTimeout);             // wait for the response
                         if (task1.Result != null && task1.Result.IsSuccessStatusCode)
                         {
@@ -434,6 +434,14 @@ namespace PF3_Updater
                     LogClose();
                 }
             }
+        }
+
+        /// <summary>
+        /// Start a request to the update server; a request that fails gives a null response
+        /// </summary>
+        public static Task<HttpResponseMessage> WebGet(HttpClient httpClient, Uri address)
+        {
+            return httpClient.GetAsync(address).ContinueWith(t => t.Status == TaskStatus.RanToCompletion ? t.Result : null);
         }
 
         /// <summary>

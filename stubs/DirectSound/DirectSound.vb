@@ -165,7 +165,7 @@ Namespace Microsoft.DirectX.DirectSound
 
         ' Holds no native memory here: a disposed buffer is stopped
         Public Sub Dispose() Implements IDisposable.Dispose
-            played = Nothing
+            [Stop]()
         End Sub
     End Class
 
