@@ -191,7 +191,6 @@ namespace PF3_Updater
                     if (updpf3)
                     {
                         if (!Standalone) LogWrite("Downloading new PF3-Updater");
-                        string recv = newexe;
                         strUrl = "http://updates.example/pf3_updates/PF3-Updater.exe";
                         var address = new Uri(strUrl);
                         var task = WebGet(httpClient, address);
@@ -201,7 +200,7 @@ namespace PF3_Updater
                         if (task.Result != null && task.Result.IsSuccessStatusCode)
                         {
                             var resultStream = task.Result.Content.ReadAsStreamAsync().Result;
-                            var fileStream = File.Create(recv);
+                            var fileStream = File.Create(newexe);
                             resultStream.Seek(0, SeekOrigin.Begin);       // don't know why this is required but it is
                             resultStream.CopyTo(fileStream);
                             fileStream.Close();
@@ -228,7 +227,6 @@ namespace PF3_Updater
                     // When updating PF3, indicate back to PF3-Updater that update was required
                     // For standalone, indicate this also
                     Process currentproc = Process.GetCurrentProcess();
-                    string updstr = newexe;
                     string argstr = strUrl;
                     argstr += pf3Ver;
                     if (Standalone) argstr += " Standalone ";
@@ -237,13 +235,13 @@ namespace PF3_Updater
                     if (updpf3) argstr = argstr + NewPF3.ToString() + " " + currentproc.Id.ToString();
                     ProcessStartInfo startInfo = new ProcessStartInfo()
                     {
-                        FileName = updstr,
+                        FileName = newexe,
                         Arguments = argstr,
                         UseShellExecute = false,
                         WindowStyle = ProcessWindowStyle.Minimized,
                         WorkingDirectory = Path.GetDirectoryName(oldexe)
                     };
-                    Process proc = Process.Start(startInfo);
+                    Process.Start(startInfo);
                     LogClose();
                 }
                 else
@@ -372,10 +370,7 @@ namespace PF3_Updater
 
                     string url;
                     string fullname;
-                    string destdir;
                     string tmpdir = Path.GetFullPath(tempDir);
-
-                    destdir = Path.GetDirectoryName(tmpdir);
 
                     // Message to user
                     showPDF = true;
