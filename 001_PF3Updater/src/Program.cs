@@ -321,13 +321,13 @@ namespace PF3_Updater
 
                             if (ManualCheck)
                             {
-                                messageString = string.Format("New PF3 Updater installed, exiting.\n" +
-                                    "       Please re-run manual check.");
+                                messageString = "New PF3 Updater installed, exiting.\n" +
+                                    "       Please re-run manual check.";
                                 Application.Run(new Form4());
                             }
                             else if (StandaloneR)
                             {
-                                messageString = string.Format("New PF3 Updater installed, exiting.");
+                                messageString = "New PF3 Updater installed, exiting.";
                                 Application.Run(new Form4());
                             }
                             return;
