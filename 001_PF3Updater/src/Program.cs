@@ -260,8 +260,8 @@ namespace PF3_Updater
                             remVer = task.Result.Content.ReadAsStringAsync().Result;
                             LogWrite(string.Format("PF3 Beta version check requested: Current is {0}, latest available is {1}", detVer, remVer));
                             Version betaver1 = new Version(detVer);
-                            Version betavr2 = new Version(remVer);
-                            if (betaver1.CompareTo(betavr2) < 0)
+                            Version betaver2 = new Version(remVer);
+                            if (betaver1.CompareTo(betaver2) < 0)
                             {
                                 LogWrite(string.Format("New version of PF3 Beta available: {0}", remVer));
                                 messageString = string.Format("          PF3 Beta release {0}\n   is available in the support forum", remVer);
